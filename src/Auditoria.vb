@@ -1,0 +1,6 @@
+Namespace SentAuditoria
+
+    Public Class Auditoria
+    End Class
+
+End Namespace

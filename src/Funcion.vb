@@ -1,0 +1,6 @@
+Namespace Funcion
+
+    Public Class Funcion
+    End Class
+
+End Namespace
