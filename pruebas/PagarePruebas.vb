@@ -57,23 +57,28 @@ Public Class PagarePruebas
         Dim cuotas = Filas(pagare.DsRecorrerCuotas(100))
         Assert.Equal(3, cuotas.Count)
         Assert.Equal(500000.0, cuotas.Sum(Function(c) CDbl(c(1))))
+        'El grupo de conexiones tiene un solo lugar (App.config): cerrar el lector debe devolver la conexion
+        Assert.Single(Filas(pagare.DsRecorrerCuotas(200)))
     End Sub
 
     <Fact>
     Public Sub DsRecorrerCodeudor_DaCadaCodeudorUnaVez()
         Assert.Equal({"1234567|MARIA LOPEZ", "7654321|PEDRO SOSA"}, Filas(pagare.DsRecorrerCodeudor(100)).Select(Function(c) c(0) & "|" & c(1)))
+        Assert.Empty(Filas(pagare.DsRecorrerCodeudor(200)))
     End Sub
 
     <Fact>
     Public Sub DsRecorrerFacturas_ConvierteElImporteALaMonedaDelPagare()
         Dim factura = Filas(pagare.DsRecorrerFacturas(200, 1)).Single()
         Assert.Equal({180000 / 7000, 180000.0, 5002.0}, {CDbl(factura(0)), CDbl(factura(1)), CDbl(factura(3))})
+        Assert.Empty(Filas(pagare.DsRecorrerFacturas(200, 2)))
     End Sub
 
     <Fact>
     Public Sub PagareTotal_EsVerdaderoSoloConVariosPagares()
         Assert.True(pagare.PagareTotal(100, 1))
         Assert.False(pagare.PagareTotal(200, 1))
+        Assert.False(pagare.PagareTotal(999, 1))
     End Sub
 
     <Fact>

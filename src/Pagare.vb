@@ -68,9 +68,12 @@ Public Class Pagare
                                     "AND FC.CODEMPRESA = @EMPRE),0) AS CANTIDADCUOTA FROM VENTAS V WHERE V.CODVENTA = @CODVENTA AND V.CODEMPRESA = @EMPRE"
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -93,9 +96,12 @@ Public Class Pagare
                 " SALDOMONEDAPRINCIPAL from FACTURACOBRAR FC WHERE FC.CODEMPRESA = @EMPRE  AND (" & CodVenta & ") ORDER BY FC.CODVENTA"
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -109,6 +115,7 @@ Public Class Pagare
             ds = New DataSet
             da.Fill(ds)
         Catch ex As Exception
+            Throw
         Finally
             cnn.Close()
             ser.Cerrar(cnn)
@@ -160,6 +167,7 @@ Public Class Pagare
             ds = New DataSet
             da.Fill(ds)
         Catch ex As Exception
+            Throw
         Finally
             cnn.Close()
             ser.Cerrar(cnn)
@@ -173,7 +181,7 @@ Public Class Pagare
         sql = ""
         sql = "SELECT PAGARECUOTAS.NUMEROCUOTA AS CUOTA, PAGARECUOTAS.IMPORTE AS IMPORTE, PAGARECUOTAS.FECVENCIMIENTO AS VENCIMIENTO FROM PAGARECUOTAS INNER JOIN PAGARE ON PAGARECUOTAS.CODPAGARE = PAGARE.CODPAGARE WHERE(Pagare.CODOPERACION = " & codigo_operacion & ")"
         cmd = New SqlCommand(sql, cnn)
-        dr = cmd.ExecuteReader()
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
     End Function
 
@@ -183,7 +191,7 @@ Public Class Pagare
         sql = ""
         sql = "SELECT DISTINCT RTRIM(C.CEDULA) AS CEDULA, RTRIM(C.NOMBRE) + ' ' + RTRIM(C.APELLIDO) AS NOMBRE FROM PAGARE P INNER JOIN PAGAREDEUDORES PD ON P.CODPAGARE = PD.CODPAGARE INNER JOIN CODEUDORES C ON PD.CEDULA = C.CEDULA WHERE (P.CODOPERACION = " & codigo_operacion & ")"
         cmd = New SqlCommand(sql, cnn)
-        dr = cmd.ExecuteReader()
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
     End Function
 
@@ -202,7 +210,7 @@ Public Class Pagare
                 "INNER JOIN PAGARE P ON PC.CODPAGARE = P.CODPAGARE INNER JOIN MONEDA M ON V.CODMONEDA = M.CODMONEDA " & _
                 "WHERE (P.CODOPERACION = " & codigo_operacion & ") AND (P.CODEMPRESA = " & codigo_empresa & ")"
         cmd = New SqlCommand(sql, cnn)
-        dr = cmd.ExecuteReader()
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
     End Function
 
@@ -216,8 +224,12 @@ Public Class Pagare
             "FROM PAGARECUOTAS PC INNER JOIN PAGARE P ON PC.CODPAGARE = P.CODPAGARE " & _
             "WHERE (P.CODOPERACION = " & codigo_operacion & ") AND (P.CODEMPRESA = " & codigo_empresa & ")"
         da = New SqlDataAdapter(sql, cnn)
-        da.Fill(dt)
-        If dt.Rows(0).Item("CODPAGARE") <> dt.Rows(dt.Rows.Count - 1).Item("CODPAGARE") Then
+        Try
+            da.Fill(dt)
+        Finally
+            ser.Cerrar(cnn)
+        End Try
+        If dt.Rows.Count > 0 AndAlso dt.Rows(0).Item("CODPAGARE") <> dt.Rows(dt.Rows.Count - 1).Item("CODPAGARE") Then
             Return True
         Else
             Return False
@@ -246,6 +258,7 @@ Public Class Pagare
             End If
         Catch ex As Exception
             MsgBox(ex.ToString)
+            Throw
         Finally
             If dr IsNot Nothing Then dr.Close()
             ser.Cerrar(cnn)
