@@ -114,8 +114,6 @@ Public Class Pagare
             da = New SqlDataAdapter(sql, cnn)
             ds = New DataSet
             da.Fill(ds)
-        Catch ex As Exception
-            Throw
         Finally
             cnn.Close()
             ser.Cerrar(cnn)
@@ -166,8 +164,6 @@ Public Class Pagare
             da = New SqlDataAdapter(sql, cnn)
             ds = New DataSet
             da.Fill(ds)
-        Catch ex As Exception
-            Throw
         Finally
             cnn.Close()
             ser.Cerrar(cnn)
