@@ -27,8 +27,8 @@ Public Class Pagare
         Dim oItem As ManagementObject
         Dim sMac As String
         Dim cSql As String = "SELECT * FROM Win32_NetworkAdapterConfiguration where IPEnabled = true"
-        For Each oitem In New ManagementObjectSearcher(cSql).Get()
-            sMac = oitem("MacAddress")
+        For Each oItem In New ManagementObjectSearcher(cSql).Get()
+            sMac = oItem("MacAddress")
             If Not sMac Is Nothing Then
                 Return sMac
             End If
